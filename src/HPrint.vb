@@ -186,5 +186,6 @@ Friend Class HPrint
     Shared Lin As String
     Shared CounterVar As Integer
     Shared SplitOut As Object
+    Shared LinIndex As Integer
 
 End Class
