@@ -25,7 +25,7 @@ Public Class JobTests
             Do Until p.WaitForExit(500)
                 If Date.Now > deadline Then p.Kill()
                 Xdotool("search --onlyvisible --name ^Print$ key --window %@ " & key)
-                Xdotool("search --onlyvisible --name ""^(HPrint(.Tests)?|Error encountered!)$"" key --window %@ Return")
+                Xdotool("search --onlyvisible --name ""^(HPrint|Error encountered!)$"" key --window %@ Return")
             Loop
             Return output.Result & errors.Result
         End Using
@@ -82,17 +82,19 @@ Public Class JobTests
     End Function
 
     ' Job 1, with the list's rules: a quoted path with a space, CR LF line ends, a field after a second
-    ' pipe, a file URI, the narrowing of a page wider than 2249 px and the page rectangle.
+    ' pipe, a file URI, the narrowing of a page wider than 2249 px (dark.tif is black up to column
+    ' 2350) and the page rectangle.
     <Fact>
     Public Sub PrintsOnePagePerEntry()
         Dim since As Date = Date.Now.AddSeconds(-1)
-        Dim output As String = Run("HPrint.exe", List(New Uri(Path.Combine(Folder, "wide.tif")).AbsoluteUri & "|A wide page|dropped" & vbCrLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbCrLf), "Return")
+        Dim output As String = Run("HPrint.exe", List(New Uri(Path.Combine(Folder, "wide.tif")).AbsoluteUri & "|A wide page|dropped" & vbCrLf & Path.Combine(Folder, "dark.tif") & "|A dark page" & vbCrLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbCrLf), "Return")
         Assert.Contains("region 0,0-2249,3299 rect 502,0-7999,10500", output)
+        Assert.Contains("region 0,0-2349,99 rect 502,0-7999,333", output)
         Assert.Contains("region 0,0-599,399 rect 3250,0-5250,1333", output)
         Assert.Contains(":A wide page], ", output)
         Assert.Contains(":A small page], ", output)
         Assert.DoesNotContain("MessageBox:Show", output)
-        Assert.Equal(2, PagesPrinted(since))
+        Assert.Equal(3, PagesPrinted(since))
     End Sub
 
     ' Job 2.
