@@ -49,9 +49,14 @@ Namespace viclib
             Return CInt(Math.Min(n, Integer.MaxValue))
         End Function
 
+        ' Byte size of one item of the IFD entry at pos, from its field type.
+        Private Function ItemSize(ByRef buff As Byte, ByVal pos As Integer, ByVal intel As Boolean) As Integer
+            Return Sizes(Math.Min(Number(buff, pos + 2, 2, intel), 12))
+        End Function
+
         ' Item i of the IFD entry at pos: in the entry when it fits in four bytes, else at its offset.
         Private Function Item(ByRef buff As Byte, ByVal pos As Integer, ByVal i As Integer, ByVal intel As Boolean) As Integer
-            Dim size As Integer = Sizes(Math.Min(Number(buff, pos + 2, 2, intel), 12))
+            Dim size As Integer = ItemSize(buff, pos, intel)
             Dim at As Integer = pos + 8
             If size * Number(buff, pos + 4, 4, intel) > 4 Then at = Number(buff, pos + 8, 4, intel)
             Return Number(buff, at + i * size, size, intel)
@@ -69,7 +74,7 @@ Namespace viclib
             For pos As Integer = ifd + 2 To ifd + 12 * count - 10 Step 12
                 Dim tag As Integer = Number(buff, pos, 2, intel)
                 If tag <= 400 Then found(tag) = pos
-                Dim size As Integer = Sizes(Math.Min(Number(buff, pos + 2, 2, intel), 12)) * Number(buff, pos + 4, 4, intel)
+                Dim size As Integer = ItemSize(buff, pos, intel) * Number(buff, pos + 4, 4, intel)
                 If size > 4 Then extent = Math.Max(extent, Number(buff, pos + 8, 4, intel) + size)
             Next
             ' Strips (273, 279) and tiles (324, 325): offsets and byte counts.
@@ -147,9 +152,9 @@ Namespace viclib
             bmp.Dispose()
             Array.Clear(image.ibuff, 0, image.ibuff.Length)
             For y As Integer = 0 To h - 1
+                Dim q As Integer = y * image.buffwidth
                 For x As Integer = 0 To w - 1
                     Dim p As Integer = y * bd.Stride + 3 * x
-                    Dim q As Integer = y * image.buffwidth
                     Dim grey As Integer = (CInt(bgr(p)) + bgr(p + 1) + bgr(p + 2)) \ 3
                     Select Case image.bitcount
                         Case 1

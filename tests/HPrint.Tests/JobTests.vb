@@ -110,8 +110,7 @@ Public Class JobTests
     <Fact>
     Public Sub EntryThatIsNotATiffIsReportedAndPrintingGoesOn()
         Dim since As Date = Date.Now.AddSeconds(-1)
-        Dim text As String = List("")
-        File.WriteAllText(text, "not an image")
+        Dim text As String = List("not an image")
         Dim output As String = Run("HPrint.exe", List(text & "|Not a TIFF" & vbLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbLf), "Return")
         Assert.Equal(2, output.Split({"ENTER: System.Windows.Forms.MessageBox:Show"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("region 0,0-599,399 rect 3250,0-5250,1333", output)
