@@ -52,9 +52,14 @@ Partial Friend Class Form1
             LinIndex = LinIndex + 1
             Lin = LineInput(1)
             'gets rid of any trailing null
-            Do While Asc(Mid(Lin, Len(Lin), 1)) < 32
+            Do While Len(Lin) > 0 AndAlso Asc(Mid(Lin, Len(Lin), 1)) < 32
                 Lin = Mid(Lin, 1, Len(Lin) - 1)
             Loop
+            ' An empty line holds no entry and is skipped.
+            If Len(Lin) = 0 Then
+                LinIndex = LinIndex - 1
+                Continue Do
+            End If
             ' Each line must hold a pipe. Text before it is the image address and text after it is
             ' the caption. Anything after a second pipe is dropped.
             SplitOut = Split(Lin, "|")
@@ -86,9 +91,14 @@ Partial Friend Class Form1
     ''' </summary>
     Sub PrintDocument1_PrintPage(ByVal sender As System.Object, ByVal ev As System.Drawing.Printing.PrintPageEventArgs)
         Dim imagebytes() As Byte
-        imagebytes = WebClient1.DownloadData(Lines(CounterVar))
-        ' If the header cannot be read, rcode stays nonzero and the image is not loaded.
-        rcode = tiffinfofrombuffer(imagebytes(0), tdata)
+        ' If the address cannot be opened or the header read, rcode stays nonzero and the image is
+        ' neither loaded nor printed.
+        Try
+            imagebytes = WebClient1.DownloadData(Lines(CounterVar))
+            rcode = tiffinfofrombuffer(imagebytes(0), tdata)
+        Catch ex As System.Net.WebException
+            rcode = -4
+        End Try
         width = tdata.width
         length = tdata.length
         vbitcount = tdata.vbitcount
@@ -100,7 +110,7 @@ Partial Friend Class Form1
             End If
         End If
         newwidth = width
-        If width > 2249 Then
+        If rcode = 0 And width > 2249 Then
             'Crop to reduce the size if necessary
             newwidth = width - 1
             CropRightDone = 0
@@ -124,6 +134,7 @@ Partial Friend Class Form1
                 vimage.sty = 0
                 vimage.endx = newwidth
                 vimage.endy = length - 1
+                Call freeimage(timage)
             End If
         End If
         'Scale the image to output it to the print return for full page
@@ -147,7 +158,7 @@ Partial Friend Class Form1
 
         Dim hDC As IntPtr = ev.Graphics.GetHdc()
         Dim Color As Int32 = 0
-        rcode = printimagenoeject(hwnd, CInt(hDC.ToInt32), 0, vimage, prect, Color, 0)
+        If rcode = 0 Then rcode = printimagenoeject(hwnd, CInt(hDC.ToInt32), 0, vimage, prect, Color, 0)
         ' The HDC must be released before the Graphics object is drawn on again.
         ev.Graphics.ReleaseHdc(hDC)
 
@@ -162,6 +173,9 @@ Partial Friend Class Form1
         sf.Alignment = StringAlignment.Center
 
         ev.Graphics.DrawString(Citation(CounterVar), printfont, brush, xpos, ypos, sf)
+        printfont.Dispose()
+        brush.Dispose()
+        sf.Dispose()
 
         If rcode <> 0 Then
             Call HPrint.error_handler(rcode, Lines(CounterVar))

@@ -166,14 +166,20 @@ Friend Class HPrint
             LinIndex = LinIndex + 1
             Lin = LineInput(1)
             'gets rid of any trailing null
-            Do While Asc(Mid(Lin, Len(Lin), 1)) < 32
+            Do While Len(Lin) > 0 AndAlso Asc(Mid(Lin, Len(Lin), 1)) < 32
                 Lin = Mid(Lin, 1, Len(Lin) - 1)
             Loop
+            ' An empty line holds no entry and is skipped.
+            If Len(Lin) = 0 Then
+                LinIndex = LinIndex - 1
+                Continue Do
+            End If
             SplitOut = Split(Lin, "|")
             Lines(LinIndex) = SplitOut(0)
             Citation(LinIndex) = SplitOut(1)
 
         Loop
+        FileClose(1)
         rc = MsgBox("seems to have read the config file")
         CounterVar = 1
     End Sub

@@ -81,13 +81,13 @@ Public Class JobTests
         Return text
     End Function
 
-    ' Job 1, with the list's rules: a quoted path with a space, CR LF line ends, a field after a second
-    ' pipe, a file URI, the narrowing of a page wider than 2249 px (dark.tif is black up to column
-    ' 2350) and the page rectangle.
+    ' Job 1, with the list's rules: a quoted path with a space, CR LF line ends, a trailing empty line,
+    ' a field after a second pipe, a file URI, the narrowing of a page wider than 2249 px (dark.tif is
+    ' black up to column 2350) and the page rectangle.
     <Fact>
     Public Sub PrintsOnePagePerEntry()
         Dim since As Date = Date.Now.AddSeconds(-1)
-        Dim output As String = Run("HPrint.exe", List(New Uri(Path.Combine(Folder, "wide.tif")).AbsoluteUri & "|A wide page|dropped" & vbCrLf & Path.Combine(Folder, "dark.tif") & "|A dark page" & vbCrLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbCrLf), "Return")
+        Dim output As String = Run("HPrint.exe", List(New Uri(Path.Combine(Folder, "wide.tif")).AbsoluteUri & "|A wide page|dropped" & vbCrLf & Path.Combine(Folder, "dark.tif") & "|A dark page" & vbCrLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbCrLf & vbCrLf), "Return")
         Assert.Contains("region 0,0-2249,3299 rect 502,0-7999,10500", output)
         Assert.Contains("region 0,0-2349,99 rect 502,0-7999,333", output)
         Assert.Contains("region 0,0-599,399 rect 3250,0-5250,1333", output)
@@ -106,15 +106,19 @@ Public Class JobTests
         Assert.Equal(0, PagesPrinted(since, 5))
     End Sub
 
-    ' An entry that is not a TIFF is reported in two message boxes and the next entry still prints.
+    ' An entry that is not a TIFF, or that is not there, is reported in two message boxes with its own
+    ' code, and the next entry still prints.
     <Fact>
     Public Sub EntryThatIsNotATiffIsReportedAndPrintingGoesOn()
         Dim since As Date = Date.Now.AddSeconds(-1)
         Dim text As String = List("not an image")
-        Dim output As String = Run("HPrint.exe", List(text & "|Not a TIFF" & vbLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbLf), "Return")
-        Assert.Equal(2, output.Split({"ENTER: System.Windows.Forms.MessageBox:Show"}, StringSplitOptions.None).Length - 1)
+        Dim missing As String = Path.Combine(Folder, "missing.tif")
+        Dim output As String = Run("HPrint.exe", List(text & "|Not a TIFF" & vbLf & missing & "|Missing" & vbLf & Path.Combine(Folder, "small.tif") & "|A small page" & vbLf), "Return")
+        Assert.Equal(4, output.Split({"ENTER: System.Windows.Forms.MessageBox:Show"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains(":Unreadable TIF format: " & text & "], ", output)
+        Assert.Contains(":Cannot open " & missing & "], ", output)
         Assert.Contains("region 0,0-599,399 rect 3250,0-5250,1333", output)
-        Assert.Equal(2, PagesPrinted(since))
+        Assert.Equal(3, PagesPrinted(since))
     End Sub
 
     ' Job 3: a text flagged "1" gets the file name, one flagged "0" does not, an unlisted code.
@@ -145,7 +149,7 @@ Public Class JobTests
     Public Sub MainReadsTheList()
         ' HPrint.Main keeps the quotes that Mono puts round a path with a space, so this path has none.
         Dim list As String = Path.GetTempFileName()
-        File.WriteAllText(list, "a.tif|A" & vbCrLf & "b.tif|B" & vbCrLf)
+        File.WriteAllText(list, "a.tif|A" & vbCrLf & "b.tif|B" & vbCrLf & vbCrLf)
         Dim output As String = Run("HPrint.Tests.exe", list, "Return")
         Assert.Contains(":seems to have read the config file], ", output)
     End Sub
