@@ -45,7 +45,7 @@ Partial Friend Class Form1
         Dim SplitOut As Object
         Lin = Command()
         ' Quotes are stripped so that a path quoted because it has spaces still opens.
-        Lin = SF_replaceAll(Lin, """", "")
+        Lin = Lin.Replace("""", "")
         FileOpen(1, Lin, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
         LinIndex = 0
         Do While Not EOF(1)
