@@ -69,7 +69,7 @@ Partial Friend Class Form1
         FileClose(1)
         ' Entries are stored from index 1, so printing starts there.
         CounterVar = 1
-        If (PrintDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
+        If PrintDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             AddHandler PrintDocument1.PrintPage, AddressOf PrintDocument1_PrintPage
             PrintDocument1.Print()
             End
@@ -145,7 +145,7 @@ Partial Friend Class Form1
             width = 2249
         End If
         '8.5 x 11 inches
-        width = (CInt(width * 1000 / 300))
+        width = CInt(width * 1000 / 300)
         ' Centres the image on 4250, half of 8.5 inches. CInt rounds 3748.5 to even, giving left
         ' 502 and right 7999.
         prect.left = 4250 - CInt(width / 2)
@@ -157,8 +157,7 @@ Partial Friend Class Form1
         End If
 
         Dim hDC As IntPtr = ev.Graphics.GetHdc()
-        Dim Color As Int32 = 0
-        If rcode = 0 Then rcode = printimagenoeject(hwnd, CInt(hDC.ToInt32), 0, vimage, prect, Color, 0)
+        If rcode = 0 Then rcode = printimagenoeject(hwnd, hDC.ToInt32(), 0, vimage, prect, 0, 0)
         ' The HDC must be released before the Graphics object is drawn on again.
         ev.Graphics.ReleaseHdc(hDC)
 
@@ -188,7 +187,6 @@ Partial Friend Class Form1
             ev.HasMorePages = True
         End If
         If rcode Then MsgBox(rcode)
-        Exit Sub
     End Sub
     ''' <summary>
     ''' Frees any existing buffer first. If the full-size allocation fails, it falls back to 256x240
