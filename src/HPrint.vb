@@ -158,9 +158,9 @@ Friend Class HPrint
     ''' Reads the same pipe-separated list format into this class's shared arrays.
     ''' </summary>
     Public Shared Sub Main()
-        Dim a As String
-        a = Command()
-        FileOpen(1, a, OpenMode.Input)
+        Dim listfile As String
+        listfile = Command()
+        FileOpen(1, listfile, OpenMode.Input)
         LinIndex = 0
         Do While Not EOF(1)
             LinIndex = LinIndex + 1
