@@ -1,7 +1,7 @@
 Imports viclib.vicwin
 
 ''' <summary>
-''' One test for each job in shared/JOBS.md, then the error paths they rest on. Jobs that read the
+''' One test for each thing HPrint does, then the error paths they rest on. Tests that read the
 ''' command line or end the process run under Mono in a process of their own, on the display and
 ''' the PDF printer that .ci/run starts.
 ''' </summary>
@@ -81,7 +81,7 @@ Public Class JobTests
         Return text
     End Function
 
-    ' Job 1, with the list's rules: a quoted path with a space, CR LF line ends, a trailing empty line,
+    ' Printing a list, with the list's rules: a quoted path with a space, CR LF line ends, a trailing empty line,
     ' a field after a second pipe, a file URI, the narrowing of a page wider than 2249 px (dark.tif is
     ' black up to column 2350) and the page rectangle.
     <Fact>
@@ -97,7 +97,7 @@ Public Class JobTests
         Assert.Equal(3, PagesPrinted(since))
     End Sub
 
-    ' Job 2.
+    ' Cancelling the print dialog.
     <Fact>
     Public Sub CancelledDialogAbortsPrinting()
         Dim since As Date = Date.Now.AddSeconds(-1)
@@ -121,7 +121,7 @@ Public Class JobTests
         Assert.Equal(3, PagesPrinted(since))
     End Sub
 
-    ' Job 3: a text flagged "1" gets the file name, one flagged "0" does not, an unlisted code.
+    ' Reporting a library error: a text flagged "1" gets the file name, one flagged "0" does not, an unlisted code.
     <Fact>
     Public Sub ErrorHandlerShowsTheTextOfEachCode()
         Assert.Equal("Cannot open a.tif", MessageOf(Sub() Global.HPrint.HPrint.error_handler(-4, "a.tif")))
@@ -129,7 +129,7 @@ Public Class JobTests
         Assert.Equal("Error encountered", MessageOf(Sub() Global.HPrint.HPrint.error_handler(-99, "a.tif")))
     End Sub
 
-    ' Job 4, and the names it reports.
+    ' Loading a TIFF file, and the names it reports.
     <Fact>
     Public Sub OpenFileLoadsATiffIntoTheSharedImage()
         Dim name As String = Path.Combine(Folder, "wide.tif")
@@ -144,7 +144,7 @@ Public Class JobTests
         Assert.Equal("Cannot open " & missing, MessageOf(Sub() Call New Global.HPrint.HPrint().OpenFile(missing)))
     End Sub
 
-    ' Job 5.
+    ' Checking a list file.
     <Fact>
     Public Sub MainReadsTheList()
         ' HPrint.Main keeps the quotes that Mono puts round a path with a space, so this path has none.
